@@ -688,9 +688,10 @@ Public Class dgTranslator_Plugin
 
         Catch ex As Exception
             Debug.Print(ex.Message & vbNewLine & ex.StackTrace)
-            ' Errors are logged, and the sample at the current nSampleCount is marked with status
-            ' -9.
+            ' Errors are logged, and the sample at the current nSampleCount, or the first sample
+            ' while there is none, is marked with status -9.
             dcs_Stdio.AddStatusLog("File could not be read:" & FileName & "| error: " & ex.Message, LogFile, 0)
+            If nSampleCount < 0 Then nSampleCount = 0
             SampleArray(nSampleCount).TranslationEndDateTime = Now
             SampleArray(nSampleCount).LoadEndDateTime = Now
             SampleArray(nSampleCount).Status = -9
