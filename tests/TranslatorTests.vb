@@ -54,12 +54,13 @@ Public Class TranslatorTests
         Next
         Assert.Equal(samples(0).S_DateTime.AddSeconds(2), samples(2).S_DateTime)
         Assert.Equal(12, StoredRows())
+        Dim exportedRows = Exported(file & ".NOM")
         Assert.Equal({"S1,P1,X,100,99.75,100.5,100.1,100,200,300",
                       "S1,P1,Y,200,199.5,200.5,200.1,100,200,300",
                       "S1,P1,Z,300,299,301,300.1,100,200,300",
                       "S1,P1,V,5,5,5.5,5.1,100,200,300",
-                      "S2,P1,X,100,99.75,100.5,99999999,100,200,300"}, Exported(file & ".NOM").Take(5))
-        Assert.Equal("S3,P1,X,100,99.75,100.5,99999999,100,200,300", Exported(file & ".NOM")(8))
+                      "S2,P1,X,100,99.75,100.5,99999999,100,200,300"}, exportedRows.Take(5))
+        Assert.Equal("S3,P1,X,100,99.75,100.5,99999999,100,200,300", exportedRows(8))
     End Sub
 
     <Fact>
