@@ -125,6 +125,7 @@ Public Class dgTranslator_Plugin
         Dim nomColIndex As Integer = 3
         Dim tolColIndex As Integer = 4
         Dim lslColIndex As Integer = -1
+        Dim isTolOffset As Boolean = False
         Dim SheetCol As Integer = 5
         Dim measColIndex As Integer = -1
         Dim devColIndex As Integer = -1
@@ -268,10 +269,11 @@ Public Class dgTranslator_Plugin
                             End If
 
                             ' Layouts whose header has no "Tolerance" cell use +TOL as the upper
-                            ' column and -TOL as the lower column.
+                            ' column and -TOL as the lower column, both offsets from the nominal.
                             If tolColIndex = -1 Then
                                 tolColIndex = AttributeValueList.IndexOf("+TOL".ToUpper)
                                 lslColIndex = AttributeValueList.IndexOf("-TOL".ToUpper)
+                                isTolOffset = True
                             End If
                             ' With one tolerance column both indexes are equal. This later selects
                             ' the single-sided tolerance branch instead of the absolute-limit
@@ -393,9 +395,10 @@ Public Class dgTranslator_Plugin
                         measName = fields(nameColIndex).Trim
                     End If
 
-                    ' A row is kept only if it has a name, a direction, and at least AttribOffset
-                    ' plus one field per sample. For example, 3 samples need 7 fields.
-                    If fields.Length >= AttribOffset + SheetRow And measName.Length > 0 And measDir.Length > 0 Then
+                    ' A row is kept only if it has a name, a direction, and at least AttribOffset,
+                    ' or SheetCol when the samples start later, plus one field per sample. For
+                    ' example, 3 samples need 7 fields.
+                    If fields.Length >= Math.Max(AttribOffset, SheetCol) + SheetRow And measName.Length > 0 And measDir.Length > 0 Then
                         Dim input As New meas_with_index
                         currentIndex += 1
                         input.MeasName = measName
@@ -439,8 +442,11 @@ Public Class dgTranslator_Plugin
                         ElseIf tolColIndex <> lslColIndex Then
                             input.udl = _cdbl(fields(tolColIndex), 0.0)
                             input.ldl = _cdbl(fields(lslColIndex), 0.0)
-                            input.udl = input.udl - input.nom
-                            input.ldl = input.ldl - input.nom
+                            ' USL/LSL cells are absolute limits; +TOL/-TOL cells are already offsets.
+                            If Not isTolOffset Then
+                                input.udl = input.udl - input.nom
+                                input.ldl = input.ldl - input.nom
+                            End If
                         Else
                             input.udl = nom + _cdbl(fields(tolColIndex).Trim, 0.0)
                             input.ldl = nom + 0.0
@@ -545,6 +551,7 @@ Public Class dgTranslator_Plugin
                 For Each s_sample_info In SampleArray
                     nSampleIndex += 1
                     nSampleCount = nSampleIndex
+                    iNumFeatOut = 0
                     uid = SampleArray(nSampleCount).S_SequenceNumber
                     dt = SampleArray(nSampleCount).S_DateTime.ToString("MM/dd/yyyy HH:mm:ss")
                     ReDim SampleMeasArray(SequenceIndex)
@@ -642,9 +649,8 @@ Public Class dgTranslator_Plugin
                     End If
 
                     SampleArray(nSampleCount).TranslationEndDateTime = Now
-                    ' iNumFeatOut keeps its value across samples. The first sample sees 0, and
-                    ' later ones see the previous sample's export result unless validation sets a
-                    ' new code. Values of -2 and below skip the export.
+                    ' iNumFeatOut starts at 0 for each sample, and validation may set a negative
+                    ' code. Values of -2 and below skip the export.
                     If iNumFeatOut > -2 Then        'to disable export of invalid files to xml/db
                         Dim SampleInfoArray(0) As ErrorsAndEvents.Dcs_DataPullSession_ChildInfo
                         SampleInfoArray(0) = SampleArray(nSampleCount)
@@ -655,7 +661,7 @@ Public Class dgTranslator_Plugin
                         ' sample receives True.
                         headerX.defSINGLEOUTFILE = 1 ' one sample per file.
 
-                        If iNumFeatOut <= 0 And Not defHeader.IsNominal Then
+                        If iNumFeatOut <= 0 And defHeader.IsNominal <> 1 Then
                             SampleArray(nSampleCount).ReportSentMessage = " SampleID: [" & uid & "] -Data not inserted to database. Possible duplicate file."
                             SampleArray(nSampleCount).Status = iNumFeatOut
                         Else
@@ -708,7 +714,7 @@ Public Class dgTranslator_Plugin
 
     ''' <summary>
     ''' This splits only where a double quote is directly followed by a comma. A piece is unquoted
-    ''' only when it both starts and ends with a quote.
+    ''' only when it is at least two characters long and both starts and ends with a quote.
     ''' </summary>
     Public Function SplitTrim(ByVal Text As String, Optional ByVal DelimiterTbl As String = " ", Optional ByVal TrimChar As String = """") As String()
         Dim st As String = Text.Replace("""", "")
@@ -717,7 +723,7 @@ Public Class dgTranslator_Plugin
         Try
             For index As Integer = 0 To tmparr.GetUpperBound(0)
                 Dim info As String = tmparr(index)
-                If info.StartsWith("""") And info.EndsWith("""") Then
+                If info.Length > 1 And info.StartsWith("""") And info.EndsWith("""") Then
                     info = info.Substring(1)
                     info = info.Substring(0, info.Length - 1)
                     tmparr(index) = info

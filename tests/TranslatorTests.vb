@@ -67,20 +67,21 @@ Public Class TranslatorTests
     Public Sub ActualLoadIsCheckedAgainstStoredNominals()
         Const head As String = "Feature Name,Control,Nominal,Tolerance,"
         Load(Report("nom.csv", head & "N1" & vbLf & "H1,DEV,10,0.5/-0.5,10" & vbLf & "H2,DEV,20,0.5/-0.5,20" & vbLf & "H3,DEV,30,0.5/-0.5,30" & vbLf & "H4,DEV,40,0.5/-0.5,40" & vbLf & "H5,DEV,50,0.5/-0.5,50" & vbLf), 1)
-        Dim file = Report("act.csv", head & "A1,A2" & vbLf & "H1,DEV,10,0.5/-0.5,10.1,10" & vbLf & "H2,DEV,20,0.5/-0.5,20.1,20" & vbLf & "H3,DEV,30,0.5/-0.5,30.1,60" & vbLf & "H4,DEV,40,0.5/-0.5,40.1,70" & vbLf & "H5,DEV,50,0.5/-0.5,99,80" & vbLf)
+        Dim file = Report("act.csv", head & "A1,A2,A3" & vbLf & "H1,DEV,10,0.5/-0.5,10.1,10,10" & vbLf & "H2,DEV,20,0.5/-0.5,20.1,20,20" & vbLf & "H3,DEV,30,0.5/-0.5,30.1,60,30" & vbLf & "H4,DEV,40,0.5/-0.5,40.1,70,40" & vbLf & "H5,DEV,50,0.5/-0.5,99,80,50" & vbLf)
         Dim samples = Load(file, 0, 2)
 
         Assert.Equal(("Actual", 1, 5), (samples(0).LoadType, samples(0).Status, samples(0).FeaturesLoaded))
         Assert.Equal((100.0, 80.0, 80.0), (samples(0).PercentFeatureMatch, samples(0).PercentProximityMatch, samples(0).PercentInSpecMatch))
         Assert.Equal(-3, samples(1).Status)
         Assert.Contains("Failed Proximity Validation", samples(1).ReportSentMessage)
-        Assert.Equal(5, Exported(file & ".ACTL").Length)
-        Assert.All(Exported(file & ".ACTL"), Sub(l) Assert.StartsWith("A1,", l))
+        Assert.Equal((1, 5), (samples(2).Status, samples(2).FeaturesLoaded))
+        Assert.Equal(10, Exported(file & ".ACTL").Length)
+        Assert.All(Exported(file & ".ACTL"), Sub(l) Assert.DoesNotContain("A2,", l))
 
         Dim renamed = Load(Report("other.csv", head & "B1" & vbLf & "H1,DEV,10,0.5/-0.5,10" & vbLf & "K2,DEV,20,0.5/-0.5,20" & vbLf & "K3,DEV,30,0.5/-0.5,30" & vbLf & "K4,DEV,40,0.5/-0.5,40" & vbLf & "K5,DEV,50,0.5/-0.5,50" & vbLf), 0, 2)(0)
         Assert.Equal(-2, renamed.Status)
         Assert.Contains("Failed MeasName Validation", renamed.ReportSentMessage)
-        Assert.Equal(10, StoredRows())
+        Assert.Equal(15, StoredRows())
     End Sub
 
     <Fact>
@@ -98,9 +99,9 @@ Public Class TranslatorTests
     Public Sub EachKnownHeaderLayoutIsRead()
         Dim layouts As New Dictionary(Of String, String()) From {
             {"Units,Object,Control,Nominal,Tolerance,U1" & vbLf & "mm,F1,Circle X,1,0.5,1.25", {"U1,F1,X,1,1,1.5,1.25,1,0,0"}},
-            {"Object,Control,Nominal,USL,LSL,O1,O2" & vbLf & "F2,?,10,12,9,11,8", {"O1,F2,V,10,9,12,11,0,0,0", "O2,F2,V,10,9,12,8,0,0,0"}},
-            {"Units,Object,Control, NOMINAL ,   +TOL  ,   -TOL  ,T1" & vbLf & "mm,F3,Point Y,5,6,4,5.5", {"T1,F3,Y,5,4,6,5.5,0,5,0"}},
-            {"Description,Axis, NOMINAL ,   +TOL  ,   -TOL  ,D1" & vbLf & "F4,,7,8,6,7.5", {"D1,F4,V,7,6,8,7.5,0,0,0"}},
+            {"Object,Control,Nominal,USL,LSL,O1,O2" & vbLf & "F2,?,10,12,9,11,8" & vbLf & "F3,?,20,21,19,20.5", {"O1,F2,V,10,9,12,11,0,0,0", "O2,F2,V,10,9,12,8,0,0,0"}},
+            {"Units,Object,Control, NOMINAL ,   +TOL  ,   -TOL  ,T1" & vbLf & "mm,F3,Point Y,5,0.5,-0.25,5.5", {"T1,F3,Y,5,4.75,5.5,5.5,0,5,0"}},
+            {"Description,Axis, NOMINAL ,   +TOL  ,   -TOL  ,D1" & vbLf & "F4,,7,0.5,-0.5,7.5", {"D1,F4,V,7,6.5,7.5,7.5,0,0,0"}},
             {"SR NO,Dimension / Characteristics,Control,Specification,Toll,," & vbLf & ",,,,,p1,p2,STATUS" & vbLf & "1,F5,DEV,20,±0.5,20.25,19.5,OK", {"P1,F5,DEV,20,19.5,20.5,20.25,0,0,0", "P2,F5,DEV,20,19.5,20.5,19.5,0,0,0"}},
             {"Name,Control,Nom,Meas,Tol,Dev" & vbLf & "F6,Circle Z,3,3.25,0.5,0.25", {"layout5,F6,Z,3,3,3.5,3.25,0,0,3"}}}
         For Each layout In layouts
