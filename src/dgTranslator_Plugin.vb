@@ -339,7 +339,7 @@ Public Class dgTranslator_Plugin
                             If AttributeNameList.Count > nSampleCount Then
                                 SampleArray(nSampleCount).S_DateTime = Convert.ToDateTime(AttributeNameList.Item(nSampleCount))
                             Else
-                                SampleArray(nSampleCount).S_DateTime = (Convert.ToDateTime(inputLastModifiedDate)).AddSeconds(nSampleCount)
+                                SampleArray(nSampleCount).S_DateTime = Convert.ToDateTime(inputLastModifiedDate).AddSeconds(nSampleCount)
                             End If
 
                         Catch ex As Exception
@@ -625,9 +625,9 @@ Public Class dgTranslator_Plugin
                         ' the number of stored nominals. Example: 34 matches out of 40 features is
                         ' 85%, which passes the 80% threshold.
                         recs_expected_proto = SampleArray(nSampleCount).FeaturesRead
-                        SampleArray(nSampleCount).PercentFeatureMatch = CDbl((TotalFeatMatches) / (recs_expected_proto) * 100.0)
-                        SampleArray(nSampleCount).PercentInSpecMatch = CDbl((NumInSpecMatch) / (recs_expected_proto) * 100.0)
-                        SampleArray(nSampleCount).PercentProximityMatch = CDbl((NumProximityMatch) / (recs_expected_proto) * 100.0)
+                        SampleArray(nSampleCount).PercentFeatureMatch = TotalFeatMatches / recs_expected_proto * 100.0
+                        SampleArray(nSampleCount).PercentInSpecMatch = NumInSpecMatch / recs_expected_proto * 100.0
+                        SampleArray(nSampleCount).PercentProximityMatch = NumProximityMatch / recs_expected_proto * 100.0
                         SampleArray(nSampleCount).NumFeatureMatch = TotalFeatMatches
                         SampleArray(nSampleCount).NumProximityMatch = NumProximityMatch
                         SampleArray(nSampleCount).NumInSpecMatch = NumInSpecMatch
@@ -655,7 +655,7 @@ Public Class dgTranslator_Plugin
                         Dim SampleInfoArray(0) As ErrorsAndEvents.Dcs_DataPullSession_ChildInfo
                         SampleInfoArray(0) = SampleArray(nSampleCount)
                         'Export data to database
-                        iNumFeatOut = MyBase.ExportData(SampleInfoArray, SampleMeasArray, SampleArray(nSampleCount).S_SequenceNumber, SampleArray(nSampleCount).S_DateTime.ToString("MM/dd/yyyy HH:mm:ss"), headerX, LogFile, OriginalFileName, ConnString, CType(headerX.defSINGLEOUTFILE, System.Boolean))
+                        iNumFeatOut = MyBase.ExportData(SampleInfoArray, SampleMeasArray, SampleArray(nSampleCount).S_SequenceNumber, SampleArray(nSampleCount).S_DateTime.ToString("MM/dd/yyyy HH:mm:ss"), headerX, LogFile, OriginalFileName, ConnString, CBool(headerX.defSINGLEOUTFILE))
 
                         ' The first export call receives False from this flag, and every later
                         ' sample receives True.
