@@ -39,11 +39,9 @@ Public Class dgTranslator_Plugin
         Dim strTranslatorVer As String = "2.0.2"
 
         dcs_Stdio.AddStatusLog("DCSTRANS_Polyworks1:v." & strTranslatorVer, LogFile, 0)
-        Dim encoding As Encoding = Encoding.UTF8
         ' ISO-8859-1 maps every byte to one character, so a single-byte ± in the file reads as ±
         ' for the tolerance check below.
-        encoding = Encoding.GetEncoding("iso-8859-1") ' instead of ascii
-        Dim iCallerFunctionId As Integer = -1
+        Dim encoding As Encoding = Encoding.GetEncoding("iso-8859-1") ' instead of ascii
 
         Dim iNumFeatOut As Integer
         Dim dblPointProx_thresh As Double = 30.0
@@ -57,10 +55,6 @@ Public Class dgTranslator_Plugin
         If defHeader.IsNominal = 1 Or _ValidMeasArray(0) Is Nothing Then isNomFile = True
 
         Dim TotalFeatMatches As Integer = 0, NumInSpecMatch As Integer = 0, NumProximityMatch As Integer = 0
-
-
-        Dim IsSingleOutPutFile As Boolean
-        IsSingleOutPutFile = CType(defHeader.defSINGLEOUTFILE, System.Boolean)
 
         Dim headerX As New PluginInterface.PluginCommon.HeadRecType()
         headerX.defPARTID = defHeader.defPARTID
@@ -96,29 +90,16 @@ Public Class dgTranslator_Plugin
         headerX.defDEVICE_ID = defHeader.defDEVICE_ID
         headerX.IsNominal = defHeader.IsNominal
 
-        Dim IsPart_analysis As Boolean = True
         Dim nSampleCount As Integer = -1
         Dim SampleMeasArray() As ErrorsAndEvents.Dcs_DataPullSessionInfo.MEASTYPE
         Dim uid As String = System.IO.Path.GetFileNameWithoutExtension(_strOrigFileName)  'no extension
-        Dim dt As String = System.IO.File.GetLastWriteTime(_strOrigFileName).ToString
-        ' Both slashes and backslashes are accepted as separators. A name with neither keeps the
-        ' whole path.
-        Dim InpFileNameOnly As String = _strOrigFileName.Substring(Replace(_strOrigFileName, "/", "\").LastIndexOf("\") + 1)
-        Dim iTotalMeasurements As Integer = -1
         'read cmm programs
-        Dim d_TOKEN1 As String = vbTab
-        Dim SetsPerSample As Integer = 0
-        Dim ValuesPerSet As Integer = 3
-        Dim InpArray(0) As String
         Dim SequenceIndex As Integer = -1
-        Dim measCol As Integer = -1
         Dim units_proto As String = "Units,Object,Control,Nominal,Tolerance"
         Dim feat_proto As String = "Feature Name,Control,Nominal,Tolerance"
         Dim units_proto_2 As String = "Units,Object,Control, NOMINAL ,   +TOL  ,   -TOL  ,"
         Dim feat_proto_2 As String = "Description,Axis, NOMINAL ,   +TOL  ,   -TOL  "
         Dim divchars_proto As String = "SR NO,Dimension / Characteristics,Control,Specification,Toll"
-        Dim divchars_status_proto As String = "SR NO,"
-        Dim divchars_status_proto2 As String = "LCL,UCL"
         Dim sekonic_proto As String = "Name,Control,Nom,Meas,Tol,Dev"
         Dim nameColIndex As Integer = 1
         Dim controlColIndex As Integer = 2
@@ -129,7 +110,6 @@ Public Class dgTranslator_Plugin
         Dim SheetCol As Integer = 5
         Dim measColIndex As Integer = -1
         Dim devColIndex As Integer = -1
-        Dim isSpreadSheetFormat As Integer = -1
         Dim inputLastModifiedDate As String = File.GetLastWriteTime(_strOrigFileName)
         Dim meas_array As New List(Of meas_with_index)
         Dim currentIndex As Integer = -1
@@ -147,7 +127,6 @@ Public Class dgTranslator_Plugin
             Dim AttributeValueList As New List(Of String)
 
             Dim IsHeaderFound As Boolean = False
-            FirstLine = ""
             Using parser As New FileIO.TextFieldParser(FileName, encoding)
                 parser.TextFieldType = FileIO.FieldType.Delimited
                 parser.Delimiters = New String() {","}
@@ -172,7 +151,6 @@ Public Class dgTranslator_Plugin
                             Dim tempList As New List(Of String)
                             AttributeValueList.Clear()
                             AttributeValueList.AddRange(FirstLine.ToUpper.Split(New Char() {","c}))
-                            Dim StopIndex As Integer = -1
 
                             For istart As Integer = 0 To AttributeValueList.Count - 1
                                 If SheetCol < 0 Then
@@ -183,7 +161,6 @@ Public Class dgTranslator_Plugin
                                 Else
                                     If AttributeValueList.Item(istart).ToUpper.Trim = "STATUS" Then
                                         AttributeValueList.Item(istart) = ""
-                                        If StopIndex = -1 Then StopIndex = istart
                                         AttributeValueList.Clear()
                                         AttributeValueList.AddRange(tempList)
                                         Exit Do
@@ -195,7 +172,6 @@ Public Class dgTranslator_Plugin
                         End If
 
                         Dim headerProto1 As String = "Object,Control"
-                        Dim headerProto2 As String = ""
                         If FirstLine.ToUpper.StartsWith(headerProto1.ToUpper) Or FirstLine.ToUpper.StartsWith(units_proto.ToUpper) Or FirstLine.ToUpper.StartsWith(feat_proto.ToUpper) Or FirstLine.ToUpper.StartsWith(units_proto_2.ToUpper) Or FirstLine.ToUpper.StartsWith(feat_proto_2.ToUpper) Or FirstLine.ToUpper.StartsWith(divchars_proto.ToUpper) Or FirstLine.ToUpper.StartsWith(sekonic_proto.ToUpper) Then
                             'Polyworks 9 Report Format (CSV)
                             'Feature Name,Control,Nominal,Tolerance,Meas,TolLow,TolUp,Dev,Outtol,Act mod
@@ -314,7 +290,6 @@ Public Class dgTranslator_Plugin
                 ' One sample is created per sample id, and only when data rows follow the header.
                 If Not parser.EndOfData Then
                     For Each jsn As String In AttributeValueList
-                        Dim hasDecimal As Boolean = True
                         dcs_Stdio.AddStatusLog("JSNstring:" & jsn, LogFile, 0)
                         nSampleCount += 1
                         ReDim Preserve SampleArray(nSampleCount)
@@ -354,8 +329,6 @@ Public Class dgTranslator_Plugin
                 nSampleCount = -1
                 Dim measName As String = ""
                 Dim measDir As String = ""
-                Dim measVerb As String = ""
-                measDir = ""
                 Do Until parser.EndOfData
 
                     fields = parser.ReadFields
@@ -404,8 +377,7 @@ Public Class dgTranslator_Plugin
                         input.MeasName = measName
                         input.Index = currentIndex
                         input.MeasDir = measDir
-                        Dim ldl, udl, nom As Double
-                        nom = 0.0
+                        Dim nom As Double
                         nom = _cdbl(fields(nomColIndex), 0.0)
                         ' Only an exact lower-case "n/a" or a blank cell is treated as no nominal.
                         ' Other non-numeric text also gives 0.0 through _cdbl.
@@ -416,8 +388,6 @@ Public Class dgTranslator_Plugin
                             input.nom = nom
                         End If
 
-                        Dim IsCircleFeat As Boolean = False
-                        Dim Isstatus As Boolean = True
                         ' The nominal is reset to 0 so every tolerance branch below stores the
                         ' limits as offsets from the nominal. The nominal is added back when the
                         ' limits are made absolute after the name sort. Example: nominal 10 and
@@ -452,7 +422,6 @@ Public Class dgTranslator_Plugin
                             input.ldl = nom + 0.0
                         End If
 
-                        input.Index = currentIndex
                         meas_array.Add(input)
                         Dim MeasValue As String = ""
 
@@ -468,7 +437,6 @@ Public Class dgTranslator_Plugin
 
                             For X As Integer = start To stp
                                 If (X > SheetCol) Then MeasValue &= ","
-                                Dim cstm As Boolean = False
 
                                 MeasValue &= fields(X)
 
@@ -485,9 +453,6 @@ Public Class dgTranslator_Plugin
                 Loop
                 'assign nominals to the measurement list.
                 Dim xnom, ynom, znom As Double
-                xnom = 0.0
-                ynom = 0.0
-                znom = 0.0
                 Dim measnamecur As String = ""
                 Dim measNamePrev As String = ""
 
@@ -526,7 +491,6 @@ Public Class dgTranslator_Plugin
                         Case "Z"
                             znom = meas.nom
                     End Select
-                    Dim isDependent As Boolean = False
                     ' This turns the offsets into absolute limits. It must run exactly once per
                     ' row, because running it again would add the nominal a second time.
                     meas.ldl = meas.nom + meas.ldl
@@ -553,7 +517,6 @@ Public Class dgTranslator_Plugin
                     nSampleCount = nSampleIndex
                     iNumFeatOut = 0
                     uid = SampleArray(nSampleCount).S_SequenceNumber
-                    dt = SampleArray(nSampleCount).S_DateTime.ToString("MM/dd/yyyy HH:mm:ss")
                     ReDim SampleMeasArray(SequenceIndex)
                     For i As Integer = 0 To meas_array.Count - 1
                         Dim tmparr() As String = Split(measvaluesList.Item(i), ",")
@@ -678,16 +641,10 @@ Public Class dgTranslator_Plugin
                         End If
                         SampleArray(nSampleCount).LoadEndDateTime = Now
                         SampleArray(nSampleCount).FeaturesLoaded = iNumFeatOut
-
-                        iCallerFunctionId = iNumFeatOut
                     Else
                         SampleArray(nSampleCount).Status = iNumFeatOut
                     End If
                 Next
-
-                If iNumFeatOut > 0 Then
-                    iCallerFunctionId = iNumFeatOut
-                End If
 
                 parser.Close()
             End Using
@@ -705,10 +662,7 @@ Public Class dgTranslator_Plugin
         End Try
         ' The return value is iNumFeatOut from the last processed sample: an export result, a
         ' negative validation code, or 0 if nothing set it.
-        iCallerFunctionId = iNumFeatOut
-
-
-        Return iCallerFunctionId
+        Return iNumFeatOut
 
     End Function
 
@@ -717,7 +671,6 @@ Public Class dgTranslator_Plugin
     ''' only when it is at least two characters long and both starts and ends with a quote.
     ''' </summary>
     Public Function SplitTrim(ByVal Text As String, Optional ByVal DelimiterTbl As String = " ", Optional ByVal TrimChar As String = """") As String()
-        Dim st As String = Text.Replace("""", "")
         Dim tmparr() As String
         tmparr = Text.Split(New String() {""","}, StringSplitOptions.None)
         Try
@@ -792,8 +745,7 @@ Public Class dgTranslator_Plugin
             result = dblNULLVALUE
         Else
             Try
-                Dim value As Double = CDbl(str)
-                result = value
+                result = CDbl(str)
             Catch ex As Exception
                 result = dblNULLVALUE
             End Try
