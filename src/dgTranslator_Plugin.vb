@@ -403,9 +403,9 @@ Public Class dgTranslator_Plugin
                             input.ldl = nom + _cdbl(arr(1), 0.0)
                         ElseIf fields(tolColIndex).Trim.Contains("±") Then
                             ' Any text before the ± sign is ignored.
-                            Dim arr As String = fields(tolColIndex).Substring(fields(tolColIndex).IndexOf("±")).Trim
-                            input.udl = nom + _cdbl(arr.Replace("±", "").Trim, 0.0)
-                            input.ldl = nom + -1 * _cdbl(arr.Replace("±", "").Trim, 0.0)
+                            Dim tolText As String = fields(tolColIndex).Substring(fields(tolColIndex).IndexOf("±")).Trim
+                            input.udl = nom + _cdbl(tolText.Replace("±", "").Trim, 0.0)
+                            input.ldl = nom + -1 * _cdbl(tolText.Replace("±", "").Trim, 0.0)
                         ElseIf fields(tolColIndex).Trim = "" Then
                             input.udl = nom + 1.0
                             input.ldl = nom + -1.0
